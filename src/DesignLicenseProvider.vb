@@ -73,6 +73,53 @@ Imports System.Runtime.InteropServices
 
 #End Region ' Fields
 
+#Region "License Provider"
+
+    ''' <summary>
+    ''' At design time this grants a license keyed by the type's full name and saves the key in
+    ''' the context; at run time it grants the license only when that saved key is found.
+    ''' </summary>
+    Public Overrides Function GetLicense(ByVal context As System.ComponentModel.LicenseContext, ByVal type As System.Type, ByVal instance As Object, ByVal allowExceptions As Boolean) As System.ComponentModel.License
+        Dim key As String = type.FullName
+        If context.UsageMode = System.ComponentModel.LicenseUsageMode.Designtime Then
+            context.SetSavedLicenseKey(type, key)
+            Return New DesignLicense(key)
+        End If
+        If System.String.Equals(context.GetSavedLicenseKey(type, Nothing), key) Then
+            Return New DesignLicense(key)
+        End If
+        If allowExceptions Then
+            Throw New System.ComponentModel.LicenseException(type, instance)
+        End If
+        Return Nothing
+    End Function
+
+    ''' <summary>
+    ''' The license granted by this provider; it holds only its key.
+    ''' </summary>
+    Private Class DesignLicense
+
+        Inherits System.ComponentModel.License
+
+        Private ReadOnly _licenseKey As String
+
+        Public Sub New(ByVal licenseKey As String)
+            _licenseKey = licenseKey
+        End Sub
+
+        Public Overrides ReadOnly Property LicenseKey() As String
+            Get
+                Return _licenseKey
+            End Get
+        End Property
+
+        Public Overrides Sub Dispose()
+        End Sub
+
+    End Class
+
+#End Region ' License Provider
+
 #Region "Native Methods"
 
     ''' <summary>
